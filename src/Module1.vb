@@ -10,7 +10,7 @@ Module Module1
     Sub Main()
 
         ' options 1 - N6745 2 - N6740
-        Dim options As String = CStr(1)
+        Dim options As String = "1"
 
         Dim driver As AgilentN67xx = New AgilentN67xxClass()
 
