@@ -41,8 +41,8 @@ Module Module1
             ' so the measurement reads the configured output.
             driver.Systems.WaitForOperationComplete(5000)
 
-            Dim volatage As Double = measurementPtr.Measure(AgilentN67xxMeasurementTypeEnum.AgilentN67xxMeasurementTypeVoltageDC)
-            Console.Write("Measured Voltage is {0} at channel {1}" & vbCrLf, volatage, options)
+            Dim voltage As Double = measurementPtr.Measure(AgilentN67xxMeasurementTypeEnum.AgilentN67xxMeasurementTypeVoltageDC)
+            Console.Write("Measured Voltage is {0} at channel {1}" & vbCrLf, voltage, options)
             ReadInstrumentError(driver)
         Catch ex As Exception
             Console.WriteLine()
